@@ -16,12 +16,13 @@ Module Module1
 
     Dim j, k As Integer
     Sub Main()
-        ' HTML reads rightfully.xml and writes into the numbered WordnetFiles folders. Rightfully
-        ' and buildDirectories create those, and HTML calls neither.
+        ' Rightfully writes rightfully.xml and, through buildDirectories, the folders that Wordley
+        ' and HTML write into; both read rightfully.xml.
+        wrongfully()
+        Rightfully()
+        Wordley()
         HTML()
 
-        ' w and k are set only by Rightfully and WordleyFiles, so they stay 0 unless those have
-        ' run.
         Console.WriteLine("The number of terms in original wordnet files are " & w)
         Console.WriteLine("The number of terms in rightfully.xml are " & j)
         Console.WriteLine("The number of definitions saved into wordley are " & k)
@@ -523,8 +524,8 @@ Module Module1
             Next
         End If
 
-        If Not My.Computer.FileSystem.DirectoryExists(whereiam & "WordleyFiles") Then
-            My.Computer.FileSystem.CreateDirectory(whereiam & "WordleyFiles")
+        If Not My.Computer.FileSystem.DirectoryExists(whereiam & "wordleyFiles") Then
+            My.Computer.FileSystem.CreateDirectory(whereiam & "wordleyFiles")
         End If
 
         ' The stylesheet is regenerated and overwritten on every call.
