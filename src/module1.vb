@@ -325,10 +325,10 @@ Module Module1
             Dim value4 As String = key4 & verbD(key4)
             verbString.AppendLine(value4)
         Next
-        ' Drops the last character added by the final AppendLine. If the dictionary is empty, the
-        ' length is 0 and Remove(-1, 1) throws.
+        ' Drops the line break added by the final AppendLine. If the dictionary is empty, the
+        ' length is 0 and Remove throws.
         y = verbString.Length
-        verbString.Remove(y - 1, 1)
+        verbString.Remove(y - Environment.NewLine.Length, Environment.NewLine.Length)
         Using sw4 As New IO.StreamWriter(whereiam & "wordleyFiles\data_VRB.txt")
             sw4.Write(verbString.ToString)
             Console.WriteLine("The file wordleyFiles\data_VRB.txt has been created.")
@@ -340,7 +340,7 @@ Module Module1
             advString.AppendLine(value)
         Next
         y = advString.Length
-        advString.Remove(y - 1, 1)
+        advString.Remove(y - Environment.NewLine.Length, Environment.NewLine.Length)
         Using sw As New IO.StreamWriter(whereiam & "wordleyFiles\data_ADV.txt")
             sw.Write(advString.ToString)
             Console.WriteLine("The file wordleyFiles\data_ADV.txt has been created.")
@@ -352,7 +352,7 @@ Module Module1
             nounString.AppendLine(value3)
         Next
         y = nounString.Length
-        nounString.Remove(y - 1, 1)
+        nounString.Remove(y - Environment.NewLine.Length, Environment.NewLine.Length)
         Using sw3 As New IO.StreamWriter(whereiam & "wordleyFiles\data_NOUN.txt")
             sw3.Write(nounString.ToString)
             Console.WriteLine("The file wordleyFiles\data_NOUN.txt has been created.")
@@ -364,7 +364,7 @@ Module Module1
             adjString.AppendLine(value2)
         Next
         y = adjString.Length
-        adjString.Remove(y - 1, 1)
+        adjString.Remove(y - Environment.NewLine.Length, Environment.NewLine.Length)
         Using sw2 As New IO.StreamWriter(whereiam & "wordleyFiles\data_ADJ.txt")
             sw2.Write(adjString.ToString)
             Console.WriteLine("The file wordleyFiles\data_ADJ.txt has been created.")
