@@ -12,9 +12,9 @@ Module Module1
     ''' Ends with a backslash, so paths are built by appending names directly.
     ''' </summary>
     Dim whereiam As String = My.Computer.FileSystem.CurrentDirectory & "\"
-    Dim w As Integer = 0
+    Dim originalTermCount As Integer = 0
 
-    Dim j, k As Integer
+    Dim rightfullyTermCount, wordleyDefinitionCount As Integer
     Sub Main()
         ' Rightfully writes rightfully.xml and, through buildDirectories, the folders that Wordley
         ' and HTML write into; both read rightfully.xml.
@@ -23,9 +23,9 @@ Module Module1
         Wordley()
         HTML()
 
-        Console.WriteLine("The number of terms in original wordnet files are " & w)
-        Console.WriteLine("The number of terms in rightfully.xml are " & j)
-        Console.WriteLine("The number of definitions saved into wordley are " & k)
+        Console.WriteLine("The number of terms in original wordnet files are " & originalTermCount)
+        Console.WriteLine("The number of terms in rightfully.xml are " & rightfullyTermCount)
+        Console.WriteLine("The number of definitions saved into wordley are " & wordleyDefinitionCount)
 
         Console.ReadLine()
     End Sub
@@ -84,8 +84,8 @@ Module Module1
         For Each name As String In My.Computer.FileSystem.GetFiles(whereiam & "merged", FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
             Console.WriteLine("Processing the file: " & name.Replace(whereiam & "merged", "") & vbCrLf)
             Dim xfile = XElement.Load(name)
-            ' Counts every term in the source file, before grouping, for comparison with j.
-            w += xfile.Descendants("term").Count
+            ' Counts every term in the source file, before grouping, for comparison with rightfullyTermCount.
+            originalTermCount += xfile.Descendants("term").Count
 
             For Each m In xfile.Elements("synset").Descendants("term")
                 Dim l As XElement = _
@@ -156,8 +156,8 @@ Module Module1
             Next
         Next
         RightFile.Save(whereiam & "rightfully.xml")
-        ' j counts headwords after the build, one per entry.
-        j = RightFile.Descendants("hw").Count
+        ' rightfullyTermCount counts headwords after the build, one per entry.
+        rightfullyTermCount = RightFile.Descendants("hw").Count
         Console.WriteLine("The ""right"" file, ""rightfully.xml"" has been created.")
     End Sub
 
@@ -194,7 +194,7 @@ Module Module1
             Dim xd9 = newWord.Descendants("entry").First
             Dim entryText As String = xd9.Descendants("hw").Value.ToLower
             ' Counts every entry, including repeated headwords that were merged.
-            k += xd9.Descendants("hw").Count
+            wordleyDefinitionCount += xd9.Descendants("hw").Count
             Select Case i.ToString.Length
                 Case 1
                     three = "00000" & i
