@@ -40,35 +40,35 @@ Module Module1
             Dim xfile = XElement.Load(name)
             ' The entry takes gloss and pos from the term's grandparent. A grandparent with no pos
             ' attribute throws here.
-            For Each c In xfile.Elements("synset").Descendants("term")
-                Dim d = _
+            For Each term In xfile.Elements("synset").Descendants("term")
+                Dim entry = _
                     <entry>
-                        <hw><%= c.Value %></hw>
-                        <%= c.Parent.Parent.Elements("gloss").Elements("orig") %>
-                        <pos><%= c.Parent.Parent.Attribute("pos").Value %></pos>
+                        <hw><%= term.Value %></hw>
+                        <%= term.Parent.Parent.Elements("gloss").Elements("orig") %>
+                        <pos><%= term.Parent.Parent.Attribute("pos").Value %></pos>
                     </entry>
-                wrongStuff.Add(d)
+                wrongStuff.Add(entry)
                 ' These checks only echo a few sample headwords to the console and do not affect
                 ' the output.
-                If d.Descendants("hw").Value.ToString = "wrongfully" Then
-                    Console.WriteLine(c.Parent.Parent.ToString & vbCrLf)
-                    Console.WriteLine(d.ToString & vbCrLf)
+                If entry.Descendants("hw").Value.ToString = "wrongfully" Then
+                    Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
+                    Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If d.Descendants("hw").Value.ToString = "transmogrify" Then
-                    Console.WriteLine(c.Parent.Parent.ToString & vbCrLf)
-                    Console.WriteLine(d.ToString & vbCrLf)
+                If entry.Descendants("hw").Value.ToString = "transmogrify" Then
+                    Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
+                    Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If d.Descendants("hw").Value.ToString = "metamorphose" Then
-                    Console.WriteLine(c.Parent.Parent.ToString & vbCrLf)
-                    Console.WriteLine(d.ToString & vbCrLf)
+                If entry.Descendants("hw").Value.ToString = "metamorphose" Then
+                    Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
+                    Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If d.Descendants("hw").Value.ToString = "transfigure" Then
-                    Console.WriteLine(c.Parent.Parent.ToString & vbCrLf)
-                    Console.WriteLine(d.ToString & vbCrLf)
+                If entry.Descendants("hw").Value.ToString = "transfigure" Then
+                    Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
+                    Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If d.Descendants("hw").Value.ToString = "dorsal" Then
-                    Console.WriteLine(c.Parent.Parent.ToString & vbCrLf)
-                    Console.WriteLine(d.ToString & vbCrLf)
+                If entry.Descendants("hw").Value.ToString = "dorsal" Then
+                    Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
+                    Console.WriteLine(entry.ToString & vbCrLf)
                 End If
             Next
         Next
@@ -87,72 +87,72 @@ Module Module1
             ' Counts every term in the source file, before grouping, for comparison with rightfullyTermCount.
             originalTermCount += xfile.Descendants("term").Count
 
-            For Each m In xfile.Elements("synset").Descendants("term")
-                Dim l As XElement = _
+            For Each term In xfile.Elements("synset").Descendants("term")
+                Dim entry As XElement = _
                     <entry>
-                        <hw><%= m.Value %></hw>
-                        <syn><%= m.Parent.Elements("term") %></syn>
-                        <%= m.Parent.Parent.Elements("gloss").Elements("orig") %>
-                        <pos><%= m.Parent.Parent.Attribute("pos").Value %></pos>
+                        <hw><%= term.Value %></hw>
+                        <syn><%= term.Parent.Elements("term") %></syn>
+                        <%= term.Parent.Parent.Elements("gloss").Elements("orig") %>
+                        <pos><%= term.Parent.Parent.Attribute("pos").Value %></pos>
                     </entry>
-                RightFile.Add(l)
+                RightFile.Add(entry)
             Next
             ' This query runs over the whole RightFile, not only the file just loaded.
-            Dim a = RightFile.Descendants("entry").Elements("orig")
+            Dim origs = RightFile.Descendants("entry").Elements("orig")
 
-            For Each i In a
+            For Each orig In origs
                 ' Inserts ";" in front of each quoted example so that Split can separate it. For
                 ' example, `bad: "he acted wrongfully"` becomes `bad:; "he acted wrongfully"`,
                 ' which splits into `bad:` and ` "he acted wrongfully"`. Backticks become
                 ' apostrophes first.
-                Dim b As String = i.Value.ToString.Replace("`", "'").Replace(":""", ":; """).Replace(": """, ":; """).Replace(") """, ") ; """).Replace(", """, ", ; """).Replace(")""", ") ; """)
-                Dim c() As String = b.Split(";")
-                Dim del As String = ""
-                For Each d In c
+                Dim marked As String = orig.Value.ToString.Replace("`", "'").Replace(":""", ":; """).Replace(": """, ":; """).Replace(") """, ") ; """).Replace(", """, ", ; """).Replace(")""", ") ; """)
+                Dim pieces() As String = marked.Split(";")
+                Dim definition As String = ""
+                For Each piece In pieces
                     ' A piece that begins with a space and a quote is an example. Other pieces are
                     ' joined with ", " into def, which is rewritten after every piece.
-                    If Not d.StartsWith(" """) Then
-                        If Not del = "" Then
-                            del += ", "
+                    If Not piece.StartsWith(" """) Then
+                        If Not definition = "" Then
+                            definition += ", "
                         End If
-                        del = del + d
-                        i.Parent.SetElementValue("def", del)
+                        definition = definition + piece
+                        orig.Parent.SetElementValue("def", definition)
                     Else
                         ' An example is kept as a q element only when it contains the headword
                         ' text.
-                        If d.Contains(i.Parent.Elements("hw").Value.ToString) Then
-                            Dim e As XElement = <q><%= d %></q>
-                            i.Parent.Add(e)
+                        If piece.Contains(orig.Parent.Elements("hw").Value.ToString) Then
+                            Dim example As XElement = <q><%= piece %></q>
+                            orig.Parent.Add(example)
                         End If
                     End If
 
-                    Dim k = i.Parent
-                    If k.Descendants("hw").Value.ToString = "wrongfully" Then
-                        Console.WriteLine(k.ToString & vbCrLf)
+                    Dim entry = orig.Parent
+                    If entry.Descendants("hw").Value.ToString = "wrongfully" Then
+                        Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If k.Descendants("hw").Value.ToString = "transmogrify" Then
-                        Console.WriteLine(k.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.ToString = "transmogrify" Then
+                        Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If k.Descendants("hw").Value.ToString = "metamorphose" Then
-                        Console.WriteLine(k.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.ToString = "metamorphose" Then
+                        Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If k.Descendants("hw").Value.ToString = "transfigure" Then
-                        Console.WriteLine(k.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.ToString = "transfigure" Then
+                        Console.WriteLine(entry.ToString & vbCrLf)
                     End If
 
                     ' Copies each synonym up to the entry except the headword itself, then drops
                     ' the syn wrapper. Once syn is removed, later passes of the outer loop find
                     ' nothing here.
-                    For Each h In i.Parent.Elements("syn").Elements("term")
-                        If Not h.Value = i.Parent.Elements("hw").Value Then
-                            i.Parent.Add(h)
+                    For Each synonym In orig.Parent.Elements("syn").Elements("term")
+                        If Not synonym.Value = orig.Parent.Elements("hw").Value Then
+                            orig.Parent.Add(synonym)
                         End If
-                        i.Parent.Elements("syn").Remove()
+                        orig.Parent.Elements("syn").Remove()
                     Next
                 Next
                 ' Removing orig marks the entry as processed. When the next file is handled, only
                 ' entries that still hold orig are reworked.
-                i.Remove()
+                orig.Remove()
             Next
         Next
         RightFile.Save(whereiam & "rightfully.xml")
