@@ -188,62 +188,62 @@ Module Module1
         Dim adjString As New StringBuilder()
         Dim nounString As New StringBuilder()
         Dim verbString As New StringBuilder()
-        Dim newWord As XElement = XElement.Load(whereiam & "rightfully.xml")
-        Dim three As String = "000000"
-        While newWord.Descendants("entry").Count <> 0
-            Dim xd9 = newWord.Descendants("entry").First
-            Dim entryText As String = xd9.Descendants("hw").Value.ToLower
+        Dim rightfullyXml As XElement = XElement.Load(whereiam & "rightfully.xml")
+        Dim pageNumber As String = "000000"
+        While rightfullyXml.Descendants("entry").Count <> 0
+            Dim entry = rightfullyXml.Descendants("entry").First
+            Dim entryText As String = entry.Descendants("hw").Value.ToLower
             ' Counts every entry, including repeated headwords that were merged.
-            wordleyDefinitionCount += xd9.Descendants("hw").Count
+            wordleyDefinitionCount += entry.Descendants("hw").Count
             Select Case i.ToString.Length
                 Case 1
-                    three = "00000" & i
+                    pageNumber = "00000" & i
                 Case 2
-                    three = "0000" & i
+                    pageNumber = "0000" & i
                 Case 3
-                    three = "000" & i
+                    pageNumber = "000" & i
                 Case 4
-                    three = "00" & i
+                    pageNumber = "00" & i
                 Case 5
-                    three = "0" & i
+                    pageNumber = "0" & i
                 Case 6
-                    three = i
+                    pageNumber = i
             End Select
             Try
                 ' The "|" separates the headword from its text in each exported line, as in
                 ' "dorsal|def examples".
-                Dim th As String = xd9.Elements("hw").Value & "|"
+                Dim headwordKey As String = entry.Elements("hw").Value & "|"
 
-                Dim pos As String = xd9.Elements("pos").Value
+                Dim pos As String = entry.Elements("pos").Value
 
-                Dim def As String = xd9.Elements("def").Value & " "
+                Dim def As String = entry.Elements("def").Value & " "
 
                 ' Starts with a space so the examples follow the definition. Examples are joined
                 ' with no separator between them.
                 Dim ex As String = " "
                 Try
-                    For Each x4 In xd9.Elements("q")
-                        ex = ex + x4.Value
+                    For Each quote In entry.Elements("q")
+                        ex = ex + quote.Value
                     Next
                 Catch ex1 As Exception
                     ex = ""
                 End Try
                 Dim wordDef As String = def & ex
 
-                If th.Contains("wrongfully") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("wrongfully") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("transmogrify") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("transmogrify") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("metamorphose") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("metamorphose") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("transfigure") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("transfigure") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("dorsal") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("dorsal") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
 
                 ' Only pos values r, a, n and v are exported, and any other value is skipped. The
@@ -251,47 +251,47 @@ Module Module1
                 If pos = "r" Then
                     ' Dictionary.Add throws on a repeated key. The Catch then appends the new text
                     ' to the stored value after a ";". i is not advanced in that case.
-                    advD.Add(th, wordDef)
+                    advD.Add(headwordKey, wordDef)
                 ElseIf pos = "a" Then
-                    adjD.Add(th, wordDef)
+                    adjD.Add(headwordKey, wordDef)
                 ElseIf pos = "n" Then
-                    nounD.Add(th, wordDef)
+                    nounD.Add(headwordKey, wordDef)
                 ElseIf pos = "v" Then
-                    verbD.Add(th, wordDef)
+                    verbD.Add(headwordKey, wordDef)
                 End If
                 i = i + 1
 
             Catch ex2 As Exception
-                Dim th As String = xd9.Elements("hw").Value & "|"
+                Dim headwordKey As String = entry.Elements("hw").Value & "|"
 
-                Dim pos As String = xd9.Elements("pos").Value
+                Dim pos As String = entry.Elements("pos").Value
 
-                Dim def As String = xd9.Elements("def").Value & " "
+                Dim def As String = entry.Elements("def").Value & " "
 
                 Dim ex As String = " "
                 Try
-                    For Each x4 In xd9.Elements("q")
-                        ex = ex + x4.Value
+                    For Each quote In entry.Elements("q")
+                        ex = ex + quote.Value
                     Next
                 Catch ex3 As Exception
                     ex = ""
                 End Try
                 Dim wordDef As String = def & ex
 
-                If th.Contains("wrongfully") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("wrongfully") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("transmogrify") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("transmogrify") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("metamorphose") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("metamorphose") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("transfigure") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("transfigure") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
-                If th.Contains("dorsal") Then
-                    Console.WriteLine(th & wordDef & vbCrLf)
+                If headwordKey.Contains("dorsal") Then
+                    Console.WriteLine(headwordKey & wordDef & vbCrLf)
                 End If
 
                 Dim wordDef2 As String = ""
@@ -299,25 +299,25 @@ Module Module1
                 If pos = "r" Then
                     ' If the key is missing, for example because the exception came from
                     ' elsewhere, this entry is dropped from the export.
-                    If advD.TryGetValue(th, wordDef2) Then
-                        advD(th) = wordDef2 & ";" & wordDef
+                    If advD.TryGetValue(headwordKey, wordDef2) Then
+                        advD(headwordKey) = wordDef2 & ";" & wordDef
                     End If
                 ElseIf pos = "a" Then
-                    If adjD.TryGetValue(th, wordDef2) Then
-                        adjD(th) = wordDef2 & ";" & wordDef
+                    If adjD.TryGetValue(headwordKey, wordDef2) Then
+                        adjD(headwordKey) = wordDef2 & ";" & wordDef
                     End If
                 ElseIf pos = "n" Then
-                    If nounD.TryGetValue(th, wordDef2) Then
-                        nounD(th) = wordDef2 & ";" & wordDef
+                    If nounD.TryGetValue(headwordKey, wordDef2) Then
+                        nounD(headwordKey) = wordDef2 & ";" & wordDef
                     End If
                 ElseIf pos = "v" Then
-                    If verbD.TryGetValue(th, wordDef2) Then
-                        verbD(th) = wordDef2 & ";" & wordDef
+                    If verbD.TryGetValue(headwordKey, wordDef2) Then
+                        verbD(headwordKey) = wordDef2 & ";" & wordDef
                     End If
                 End If
 
             End Try
-            xd9.Remove()
+            entry.Remove()
         End While
         Dim y As Integer = 0
         Dim keys4 As ICollection(Of String) = verbD.Keys
@@ -384,113 +384,113 @@ Module Module1
 
     Public Sub CreateWordnetFiles(ByVal state As Object)
 
-        Dim alldef As IDictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim pageNumbers As IDictionary(Of String, String) = New Dictionary(Of String, String)
         Dim rightfully2 As XElement = <dicty></dicty>
         Dim i As Integer = 1
         Dim WordRightfully As XElement = <dicty></dicty>
-        Dim book As XElement = <dicty></dicty>
+        Dim index As XElement = <dicty></dicty>
         ' The whole page build is skipped when the index exists. Delete WNdicty.xml to rebuild.
         If Not My.Computer.FileSystem.FileExists(whereiam & "WordnetFiles\WNdicty.xml") Then
-            Dim newWord As XElement = XElement.Load(whereiam & "\rightfully.xml")
-            Dim three As String = "000000"
+            Dim rightfullyXml As XElement = XElement.Load(whereiam & "\rightfully.xml")
+            Dim pageNumber As String = "000000"
             ' Each pass takes the first remaining entry, and the Remove at the end of the loop is
             ' what moves on. That Remove runs on both the Try and the Catch path, so an entry that
             ' fails is never retried.
-            While newWord.Descendants("entry").Count <> 0
-                Dim xd9 = newWord.Descendants("entry").First
+            While rightfullyXml.Descendants("entry").Count <> 0
+                Dim entry = rightfullyXml.Descendants("entry").First
                 ' Lowercasing makes headwords that differ only by case share one page and one
                 ' index key.
-                Dim entryText As String = xd9.Descendants("hw").Value.ToLower
+                Dim entryText As String = entry.Descendants("hw").Value.ToLower
                 ' Zero-pads i to six digits. For example, i = 42 gives "000042". The page path and
                 ' the index value both come from this string.
                 Select Case i.ToString.Length
                     Case 1
-                        three = "00000" & i
+                        pageNumber = "00000" & i
                     Case 2
-                        three = "0000" & i
+                        pageNumber = "0000" & i
                     Case 3
-                        three = "000" & i
+                        pageNumber = "000" & i
                     Case 4
-                        three = "00" & i
+                        pageNumber = "00" & i
                     Case 5
-                        three = "0" & i
+                        pageNumber = "0" & i
                     Case 6
-                        three = i
+                        pageNumber = i
                 End Select
                 Try
                     ' Dictionary.Add throws when this lowercased headword is already present. The
                     ' Catch below uses that exception to merge a repeated headword into its
                     ' existing page. Add runs before anything is saved, so a duplicate never gets
                     ' its own file and i is not advanced for it.
-                    alldef.Add(entryText, three)
-                    Dim bh As String = xd9.Elements("hw").Value
+                    pageNumbers.Add(entryText, pageNumber)
+                    Dim headword As String = entry.Elements("hw").Value
                     ' The pages sit one folder below WordnetFiles, so ../wn.xsl reaches the sheet
                     ' that buildDirectories saves there.
-                    Dim xf As XDocument = <?xml version="1.0" encoding="utf-8"?>
-                                          <?xml-stylesheet type="text/xsl" href="../wn.xsl"?>
-                                          <word>
-                                              <meta>
-                                                  <title><%= bh %></title>
-                                              </meta>
-                                              <body>
-                                                  <%= xd9 %>
-                                              </body>
-                                          </word>
+                    Dim page As XDocument = <?xml version="1.0" encoding="utf-8"?>
+                                            <?xml-stylesheet type="text/xsl" href="../wn.xsl"?>
+                                            <word>
+                                                <meta>
+                                                    <title><%= headword %></title>
+                                                </meta>
+                                                <body>
+                                                    <%= entry %>
+                                                </body>
+                                            </word>
                     ' The first three digits of the number name the folder. For example, 042517 is
                     ' saved as WordnetFiles\042\042517.xml. buildDirectories creates folders only
                     ' for 000 through 147, so numbers above 147999 have no folder.
-                    xf.Save(whereiam & "WordnetFiles\" & three.Substring(0, 3) & "\" & three & ".xml")
+                    page.Save(whereiam & "WordnetFiles\" & pageNumber.Substring(0, 3) & "\" & pageNumber & ".xml")
                     ' The index maps the lowercased headword (k) to its six-digit number (v). The
                     ' page path is derived from v.
                     Dim p = <p>
                                 <k><%= entryText %></k>
-                                <v><%= three %></v>
+                                <v><%= pageNumber %></v>
                             </p>
-                    book.Add(p)
+                    index.Add(p)
                     i += 1
-                    If xd9.Descendants("hw").Value.Contains("wrongfully") Then
-                        Console.WriteLine(xf.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.Contains("wrongfully") Then
+                        Console.WriteLine(page.ToString & vbCrLf)
                     End If
-                    If xd9.Descendants("hw").Value.Contains("transmogrify") Then
-                        Console.WriteLine(xf.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.Contains("transmogrify") Then
+                        Console.WriteLine(page.ToString & vbCrLf)
                     End If
-                    If xd9.Descendants("hw").Value.Contains("metamorphose") Then
-                        Console.WriteLine(xf.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.Contains("metamorphose") Then
+                        Console.WriteLine(page.ToString & vbCrLf)
                     End If
-                    If xd9.Descendants("hw").Value.Contains("transfigure") Then
-                        Console.WriteLine(xf.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.Contains("transfigure") Then
+                        Console.WriteLine(page.ToString & vbCrLf)
                     End If
-                    If xd9.Descendants("hw").Value.Contains("dorsal") Then
-                        Console.WriteLine(xf.ToString & vbCrLf)
+                    If entry.Descendants("hw").Value.Contains("dorsal") Then
+                        Console.WriteLine(page.ToString & vbCrLf)
                     End If
                 Catch ex As Exception
-                    Dim t As String = ""
-                    If alldef.TryGetValue(entryText, t) Then
+                    Dim earlierNumber As String = ""
+                    If pageNumbers.TryGetValue(entryText, earlierNumber) Then
                         ' Merge path: the earlier page is reloaded, and its entries plus this one
                         ' are gathered under a new body. The page is saved twice to the same path,
                         ' and the second save wraps the result with the title and stylesheet. The
                         ' title comes from this entry's headword.
-                        Dim xe1 As XElement = XElement.Load(whereiam & "WordnetFiles\" & t.Substring(0, 3) & "\" & t & ".xml")
-                        Dim xe2 As XElement = <body></body>
-                        xe2.Add(xe1.Descendants("entry"))
-                        xe2.Add(xd9)
-                        xe2.Save(whereiam & "WordnetFiles\" & t.Substring(0, 3) & "\" & t & ".xml")
-                        Dim bh4 As String = xd9.Elements("hw").Value
-                        Dim xf6 As XDocument = <?xml version="1.0" encoding="utf-8"?>
-                                               <?xml-stylesheet type="text/xsl" href="../wn.xsl"?>
-                                               <word>
-                                                   <meta>
-                                                       <title><%= bh4 %></title>
-                                                   </meta>
-                                                   <%= xe2 %>
-                                               </word>
-                        xf6.Save(whereiam & "WordnetFiles\" & t.Substring(0, 3) & "\" & t & ".xml")
+                        Dim earlierPage As XElement = XElement.Load(whereiam & "WordnetFiles\" & earlierNumber.Substring(0, 3) & "\" & earlierNumber & ".xml")
+                        Dim mergedBody As XElement = <body></body>
+                        mergedBody.Add(earlierPage.Descendants("entry"))
+                        mergedBody.Add(entry)
+                        mergedBody.Save(whereiam & "WordnetFiles\" & earlierNumber.Substring(0, 3) & "\" & earlierNumber & ".xml")
+                        Dim headword As String = entry.Elements("hw").Value
+                        Dim page As XDocument = <?xml version="1.0" encoding="utf-8"?>
+                                                <?xml-stylesheet type="text/xsl" href="../wn.xsl"?>
+                                                <word>
+                                                    <meta>
+                                                        <title><%= headword %></title>
+                                                    </meta>
+                                                    <%= mergedBody %>
+                                                </word>
+                        page.Save(whereiam & "WordnetFiles\" & earlierNumber.Substring(0, 3) & "\" & earlierNumber & ".xml")
                     End If
                 End Try
-                xd9.Remove()
+                entry.Remove()
             End While
 
-            book.Save(whereiam & "WordnetFiles\WNdicty.xml")
+            index.Save(whereiam & "WordnetFiles\WNdicty.xml")
         Else
         End If
         CType(state, AutoResetEvent).Set()
@@ -514,13 +514,13 @@ Module Module1
 
         If Not My.Computer.FileSystem.DirectoryExists(whereiam & "WordnetFiles") Then
             My.Computer.FileSystem.CreateDirectory(whereiam & "WordnetFiles")
-            Dim xt As String = ""
+            Dim folder As String = ""
             ' Creates 148 folders, 000 through 147, one per leading three digits of a page number.
             For h = 0 To 147
-                If h.ToString.Length = 1 Then xt = "00" & h
-                If h.ToString.Length = 2 Then xt = "0" & h
-                If h.ToString.Length = 3 Then xt = h
-                My.Computer.FileSystem.CreateDirectory(whereiam & "WordnetFiles\" & xt)
+                If h.ToString.Length = 1 Then folder = "00" & h
+                If h.ToString.Length = 2 Then folder = "0" & h
+                If h.ToString.Length = 3 Then folder = h
+                My.Computer.FileSystem.CreateDirectory(whereiam & "WordnetFiles\" & folder)
             Next
         End If
 
@@ -529,7 +529,7 @@ Module Module1
         End If
 
         ' The stylesheet is regenerated and overwritten on every call.
-        Dim xd6 As New XDocument(
+        Dim stylesheet As New XDocument(
             New XDeclaration("1.0", "utf-8", Nothing),
             <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
                 <xsl:output method="html" indent="yes"/>
@@ -606,7 +606,7 @@ Module Module1
                 </xsl:template>
             </xsl:stylesheet>
         )
-        xd6.Save(whereiam & "WordnetFiles\wn.xsl")
+        stylesheet.Save(whereiam & "WordnetFiles\wn.xsl")
 
         Console.WriteLine("Done with building the directory structure")
     End Sub
