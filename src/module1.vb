@@ -50,23 +50,23 @@ Module Module1
                 wrongStuff.Add(entry)
                 ' These checks only echo a few sample headwords to the console and do not affect
                 ' the output.
-                If entry.Descendants("hw").Value.ToString = "wrongfully" Then
+                If entry.Descendants("hw").Value = "wrongfully" Then
                     Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
                     Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If entry.Descendants("hw").Value.ToString = "transmogrify" Then
+                If entry.Descendants("hw").Value = "transmogrify" Then
                     Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
                     Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If entry.Descendants("hw").Value.ToString = "metamorphose" Then
+                If entry.Descendants("hw").Value = "metamorphose" Then
                     Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
                     Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If entry.Descendants("hw").Value.ToString = "transfigure" Then
+                If entry.Descendants("hw").Value = "transfigure" Then
                     Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
                     Console.WriteLine(entry.ToString & vbCrLf)
                 End If
-                If entry.Descendants("hw").Value.ToString = "dorsal" Then
+                If entry.Descendants("hw").Value = "dorsal" Then
                     Console.WriteLine(term.Parent.Parent.ToString & vbCrLf)
                     Console.WriteLine(entry.ToString & vbCrLf)
                 End If
@@ -105,7 +105,7 @@ Module Module1
                 ' example, `bad: "he acted wrongfully"` becomes `bad:; "he acted wrongfully"`,
                 ' which splits into `bad:` and ` "he acted wrongfully"`. Backticks become
                 ' apostrophes first.
-                Dim marked As String = orig.Value.ToString.Replace("`", "'").Replace(":""", ":; """).Replace(": """, ":; """).Replace(") """, ") ; """).Replace(", """, ", ; """).Replace(")""", ") ; """)
+                Dim marked As String = orig.Value.Replace("`", "'").Replace(":""", ":; """).Replace(": """, ":; """).Replace(") """, ") ; """).Replace(", """, ", ; """).Replace(")""", ") ; """)
                 Dim pieces() As String = marked.Split(";")
                 Dim definition As String = ""
                 For Each piece In pieces
@@ -120,23 +120,23 @@ Module Module1
                     Else
                         ' An example is kept as a q element only when it contains the headword
                         ' text.
-                        If piece.Contains(orig.Parent.Elements("hw").Value.ToString) Then
+                        If piece.Contains(orig.Parent.Elements("hw").Value) Then
                             Dim example As XElement = <q><%= piece %></q>
                             orig.Parent.Add(example)
                         End If
                     End If
 
                     Dim entry = orig.Parent
-                    If entry.Descendants("hw").Value.ToString = "wrongfully" Then
+                    If entry.Descendants("hw").Value = "wrongfully" Then
                         Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If entry.Descendants("hw").Value.ToString = "transmogrify" Then
+                    If entry.Descendants("hw").Value = "transmogrify" Then
                         Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If entry.Descendants("hw").Value.ToString = "metamorphose" Then
+                    If entry.Descendants("hw").Value = "metamorphose" Then
                         Console.WriteLine(entry.ToString & vbCrLf)
                     End If
-                    If entry.Descendants("hw").Value.ToString = "transfigure" Then
+                    If entry.Descendants("hw").Value = "transfigure" Then
                         Console.WriteLine(entry.ToString & vbCrLf)
                     End If
 
@@ -175,11 +175,7 @@ Module Module1
     End Sub
 
     Sub WordleyFiles(ByVal state As Object)
-        Dim hinky As New Dictionary(Of String, String)
-        Dim rightfully2 As XElement = <dicty></dicty>
         Dim i As Integer = 1
-        Dim WordRightfully As XElement = <dicty></dicty>
-        Dim book As XElement = <dicty></dicty>
         Dim adjD As IDictionary(Of String, String) = New Dictionary(Of String, String)
         Dim advD As IDictionary(Of String, String) = New Dictionary(Of String, String)
         Dim verbD As IDictionary(Of String, String) = New Dictionary(Of String, String)
@@ -385,9 +381,7 @@ Module Module1
     Public Sub CreateWordnetFiles(ByVal state As Object)
 
         Dim pageNumbers As IDictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim rightfully2 As XElement = <dicty></dicty>
         Dim i As Integer = 1
-        Dim WordRightfully As XElement = <dicty></dicty>
         Dim index As XElement = <dicty></dicty>
         ' The whole page build is skipped when the index exists. Delete WNdicty.xml to rebuild.
         If Not My.Computer.FileSystem.FileExists(whereiam & "WordnetFiles\WNdicty.xml") Then
@@ -491,7 +485,6 @@ Module Module1
             End While
 
             index.Save(whereiam & "WordnetFiles\WNdicty.xml")
-        Else
         End If
         CType(state, AutoResetEvent).Set()
     End Sub
