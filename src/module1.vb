@@ -84,7 +84,8 @@ Module Module1
         For Each name As String In My.Computer.FileSystem.GetFiles(whereiam & "merged", FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
             Console.WriteLine("Processing the file: " & name.Replace(whereiam & "merged", "") & vbCrLf)
             Dim xfile = XElement.Load(name)
-            ' Counts every term in the source file, before grouping, for comparison with rightfullyTermCount.
+            ' Counts every term in the source file, before grouping, for comparison with
+            ' rightfullyTermCount.
             originalTermCount += xfile.Descendants("term").Count
 
             For Each term In xfile.Elements("synset").Descendants("term")
